@@ -651,7 +651,7 @@ Public Class CLDCTGEST
             End Select
 
             'aggiunge l'ordinamento per riprodurre le liquidazioni in ordine cronologico
-            strSQL &= "ORDER BY tb_lipemese, tb_lpmentri"
+            strSQL &= " ORDER BY tb_lipemese, tb_lpmentri"
 
             ' Only rows with tb_lipecodatti -1 (group VAT) or 0 are returned. Other activity codes
             ' never appear here.
@@ -1545,8 +1545,8 @@ Public Class CLDCTGEST
                      " and codditt IN (SELECT codditt from ANAZIVA " & _
                      "                 where ai_aanno = " & nAnno & _
                      "                 and ai_codditcg = " & CStrSQL(strDitta) & _
-                     "                 and ai_dtinivgr <= " & CDataSQL(strInizioElaborazione) & _
-                     "                 and ai_dtfiivgr >= " & CDataSQL(strFineElaborazione) & _
+                     "                 and ai_dtinivagr <= " & CDataSQL(strInizioElaborazione) & _
+                     "                 and ai_dtfiivagr >= " & CDataSQL(strFineElaborazione) & _
                      ")"
 
             dttOut = OpenRecordset(strSQL)
