@@ -23,6 +23,14 @@ Public MustInherit Class ProvaDb
         Esegui("DELETE FROM ctrighe")
     End Sub
 
+    ''' <summary>Adds back the optional columns that a test dropped.</summary>
+    Protected Sub RipristinaCampi()
+        For Each strCampo As String In {"tabciva ADD COLUMN IF NOT EXISTS tb_art15", "tabduri ADD COLUMN IF NOT EXISTS tb_ftfig", _
+                                        "anagra ADD COLUMN IF NOT EXISTS an_ckfe"}
+            Esegui("ALTER TABLE " & strCampo & " varchar(1) NOT NULL DEFAULT 'N'")
+        Next
+    End Sub
+
     ''' <summary>Runs strSQL on the company database with oValori as @p0, @p1, ...</summary>
     Protected Function Esegui(ByVal strSQL As String, ParamArray oValori() As Object) As Object
         Dim csb As New MySqlConnectionStringBuilder(If(Environment.GetEnvironmentVariable("SYTAVAN_DB"), _
