@@ -25,7 +25,7 @@ Public Module CLN__STD
     Public Function NTSCDate(ByVal oVal As Object) As Date
         If TypeOf oVal Is Date Then Return CDate(oVal)
         If NTSCStr(oVal).Trim = "" Then Return DataVuota
-        Return Date.ParseExact(NTSCStr(oVal).Trim, {"d/M/yyyy", "d/M/yyyy H:mm:ss"}, CultureInfo.InvariantCulture, DateTimeStyles.None)
+        Return Date.ParseExact(NTSCStr(oVal).Trim, "d/M/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None)
     End Function
 
     Public Function CStrSQL(ByVal oVal As Object) As String
