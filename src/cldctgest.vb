@@ -217,62 +217,61 @@ Public Class CLDCTGEST
                         Return False
                     End If
                 End If
-            Else
-                ' Each listed column is added only if missing. NOT NULL with a default makes SQL
-                ' Server fill existing rows with that default. A new column needs both an entry in
-                ' this array and a Case below.
-                For Each strField As String In {"ctr_opstraor", "ctr_metodo"}
-                    strSQL = " SELECT syscolumns.* " & _
-                    " FROM (sysobjects INNER JOIN syscolumns ON sysobjects.id = syscolumns.id) " & _
-                    " LEFT JOIN syscomments ON syscolumns.cdefault = syscomments.id " & _
-                    " WHERE sysobjects.name = 'ctrighe' AND syscolumns.name = " & CStrSQL(strField)
+            End If
+
+            ' Each listed column is added only if missing. NOT NULL with a default makes SQL
+            ' Server fill existing rows with that default. A new column needs both an entry in
+            ' this array and a Case below.
+            For Each strField As String In {"ctr_opstraor", "ctr_metodo"}
+                strSQL = " SELECT syscolumns.* " & _
+                " FROM (sysobjects INNER JOIN syscolumns ON sysobjects.id = syscolumns.id) " & _
+                " LEFT JOIN syscomments ON syscolumns.cdefault = syscomments.id " & _
+                " WHERE sysobjects.name = 'ctrighe' AND syscolumns.name = " & CStrSQL(strField)
+
+                dttTemp = OpenRecordset(strSQL)
+
+                If dttTemp.Rows.Count = 0 Then
+                    '------------------------------------------------------------
+                    'prima di segnalarlo, controllo se il DB è in SOLA LETTURA
+                    '------------------------------------------------------------
+                    strSQL = "SELECT name, is_read_only FROM sys.databases WHERE name = " & _
+                             CStrSQL(oApp.Db.Nome)
 
                     dttTemp = OpenRecordset(strSQL)
 
-                    If dttTemp.Rows.Count = 0 Then
-                        '------------------------------------------------------------
-                        'prima di segnalarlo, controllo se il DB è in SOLA LETTURA
-                        '------------------------------------------------------------
-                        strSQL = "SELECT name, is_read_only FROM sys.databases WHERE name = " & _
-                                 CStrSQL(oApp.Db.Nome)
+                    If dttTemp.Rows(0)("is_read_only") Then
+                        '---------------------------------------
+                        'se il DB è in SOLA LETTURA, avverto
+                        '---------------------------------------
+                        strError = oApp.Tr(Me, 131389678087383108, _
+                        "ATTENZIONE: nel database mancano alcuni campi nelle tabelle per la gestione di questo programma, ma non posso crearli perchè il DB è in sola lettura.")
 
-                        dttTemp = OpenRecordset(strSQL)
+                        Return False
+                    Else
 
-                        If dttTemp.Rows(0)("is_read_only") Then
-                            '---------------------------------------
-                            'se il DB è in SOLA LETTURA, avverto
-                            '---------------------------------------
-                            strError = oApp.Tr(Me, 131389678087383108, _
-                            "ATTENZIONE: nel database mancano alcuni campi nelle tabelle per la gestione di questo programma, ma non posso crearli perchè il DB è in sola lettura.")
+                        strSQL = " ALTER TABLE CTRIGHE ADD "
 
+                        Select Case strField
+                            Case "ctr_opstraor"
+                                strSQL &= "ctr_opstraor varchar(1) NOT NULL default ('N')"
+                            Case "ctr_metodo"
+                                strSQL &= "ctr_metodo smallint NOT NULL default ((0))"
+                        End Select
+
+                        'se il database è in Unicode
+                        If oApp.Db.SQLUnicode Then
+                            strSQL = strSQL.Replace("varchar", "nvarchar")
+                        End If
+
+                        nRet = Execute(strSQL)
+                        If nRet = 0 Then
+                            strError = oApp.Tr(Me, 131389713647502205, _
+                                                  "Errore durante l'aggiornamento della tabella CTRIGHE.")
                             Return False
-                        Else
-
-                            strSQL = " ALTER TABLE CTRIGHE ADD "
-
-                            Select Case strField
-                                Case "ctr_opstraor"
-                                    strSQL &= "ctr_opstraor varchar(1) NOT NULL default ('N')"
-                                Case "ctr_metodo"
-                                    strSQL &= "ctr_metodo smallint NOT NULL default ((0))"
-                            End Select
-
-                            'se il database è in Unicode
-                            If oApp.Db.SQLUnicode Then
-                                strSQL = strSQL.Replace("varchar", "nvarchar")
-                            End If
-
-                            nRet = Execute(strSQL)
-                            If nRet = 0 Then
-                                strError = oApp.Tr(Me, 131389713647502205, _
-                                                      "Errore durante l'aggiornamento della tabella CTRIGHE.")
-                                Return False
-                            End If
                         End If
                     End If
-                Next
-
-            End If
+                End If
+            Next
 
             strSQL = " select ot_order from ordertbl" & _
                         " where ot_nometab = 'CTRIGHE'"

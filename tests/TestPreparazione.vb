@@ -16,6 +16,7 @@ Public Class TestPreparazione
         Assert.Equal(59, CInt(Esegui("SELECT ot_order FROM ordertbl WHERE ot_nometab = 'CTRIGHE'")))
         Assert.Equal(0L, CLng(Esegui("SELECT COUNT(*) FROM cttestate")))
         Assert.Equal(0L, CLng(Esegui("SELECT COUNT(*) FROM ctrighe")))
+        Assert.True(EsisteCampo("ctrighe", "ctr_opstraor") And EsisteCampo("ctrighe", "ctr_metodo"))
     End Sub
 
     Private Function EsisteCampo(ByVal strTabella As String, ByVal strCampo As String) As Boolean
