@@ -17,12 +17,10 @@ Public Class CLDCTGEST
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Overridable Function EsistonoTabelle(ByRef strError As String) As Boolean
-        Dim myCnAd As Common.DbConnection 'Connessione per il controllo ed eventuale aggiornamento
         Dim strSQL As String = ""
         Dim dttTemp As New DataTable
         Dim nRet As Integer
 
-        myCnAd = Nothing
         nRet = 0
 
         Try
@@ -1173,7 +1171,6 @@ Public Class CLDCTGEST
         Dim dttTemp1 As New DataTable
         Dim strSQL As String = ""
         Dim strPass As String
-        Dim strAtt As String = ""
         Dim strReg2 As String = ""
 
         Try
