@@ -1,7 +1,7 @@
 Public Class TestVp2Vp3
     Inherits ProvaDb
 
-    Private Const Dal As String = "01/01/2024", Al As String = "31/03/2024"
+    Private Shared ReadOnly Dal As String = "01/01/" & Anno, Al As String = "31/03/" & Anno
     Private dVp2, dVp3 As Decimal
     Private ds As DataSet = Nothing
 
@@ -119,7 +119,7 @@ Public Class TestVp2Vp3
 
     <Fact>
     Public Sub GetVp2AttivitScorporo_SommaIvaLiquidataEIvaDelleVendite()
-        Assert.Equal(0D, oGest.GetVp2AttivitScorporo("D", Anno, 2, "M", "01/02/2024", "29/02/2024"))
+        Assert.Equal(0D, oGest.GetVp2AttivitScorporo("D", Anno, 2, "M", "01/02/" & Anno, "29/02/" & Anno))
 
         Inserisci("tabatti", "codditt, tb_anno, tb_codatti, tb_atmentri, tb_ventilcorr", "D", Anno, 2, "M", "S")
         Inserisci("tabduri", "codditt, tb_anno, tb_utipreg, tb_unumreg, tb_ucodatti", "D", Anno, "C", 3, 2)
@@ -130,7 +130,7 @@ Public Class TestVp2Vp3
         Inserisci("moviva", "codditt, mi_datreg3, mi_tregiva, mi_nregiva, mi_contocf, mi_codiva, mi_causale, mi_importo, mi_aliqiva", _
                   "D", New Date(Anno, 2, 10), "V", 1, 1, "22", "1", 110, 22)
 
-        Assert.Equal(1220D, oGest.GetVp2AttivitScorporo("D", Anno, 2, "M", "01/02/2024", "29/02/2024"))
+        Assert.Equal(1220D, oGest.GetVp2AttivitScorporo("D", Anno, 2, "M", "01/02/" & Anno, "29/02/" & Anno))
     End Sub
 
 End Class
